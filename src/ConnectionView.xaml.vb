@@ -221,7 +221,7 @@ Public Class ConnectionView
         EnterMethod2()
         ' WPF formats bound values in en-US unless Language is set, so the current thread culture
         ' is applied for clock and date formatting.
-        Language = XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Language = XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
         ClockControl.StartTile()
 
         ExitMethod2()
@@ -261,7 +261,7 @@ Public Class ConnectionView
 #Region "Log Highlight"
     Private Sub RemoteLogViewControl_HighlitItemChangedEvent(qaeLogItemViewModel As QaeLogItemViewModel) Handles RemoteLogViewControl.HighlitItemChangedEvent
         Select Case RemoteConnection?.Settings?.MyriadPlayoutMode
-            Case MyriadPlayoutModeEnum.Playout, MyriadPlayoutModeEnum.Os
+            Case MyriadPlayoutModeEnum.MultiStation, MyriadPlayoutModeEnum.SingleStation
 
                 If DirectCast(RemoteConnection, Playout6Connection).ShowSmartInfo Then
                 End If

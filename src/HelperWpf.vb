@@ -419,10 +419,10 @@ Module HelperWpf
         ' rejects the code and the thread cultures are left unchanged.
         CommonDefaultCultureCodeOverride = cultureCode
         Try
-            ___BRDebug.Append($"Setting Application Culture to '{cultureCode}'", DebugMode.Information, DebugIndent.None)
+            ___BRDebug.Append($"Setting Application Culture to '{cultureCode}'", Common6.DebugMode.Information, DebugIndent.None)
             Console.WriteLine("Setting application culture to {0}", cultureCode)
             ' A neutral code such as "fr" becomes a specific culture such as "fr-FR".
-            Dim cultureInfo = CultureInfo.CreateSpecificCulture(cultureCode)
+            Dim cultureInfo = Globalization.CultureInfo.CreateSpecificCulture(cultureCode)
             ' The default properties cover other threads; the current thread is set directly as
             ' well.
             CultureInfo.DefaultThreadCurrentCulture = cultureInfo

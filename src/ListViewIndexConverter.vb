@@ -33,7 +33,7 @@ End Class
 Public Class IsLastItemInContainerConverter : Implements Windows.Data.IValueConverter
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As Globalization.CultureInfo) As Object Implements Windows.Data.IValueConverter.Convert
         Dim item = CType(value, DependencyObject)
-        Dim itemsControl = ItemsControl.ItemsControlFromItemContainer(item)
+        Dim itemsControl = Controls.ItemsControl.ItemsControlFromItemContainer(item)
         If itemsControl Is Nothing Then Return False
         Dim index = itemsControl.ItemContainerGenerator.IndexFromContainer(item)
         Return index = itemsControl.Items.Count - 1

@@ -220,7 +220,7 @@ Public Class MainWindow
 					.Owner = Me
 				}
 
-			WPF.HelperWpf.CenterOverElement(newConnectionWindow, Me)
+			HelperWpf.CenterOverElement(newConnectionWindow, Me)
 
 			newConnectionWindow.Show()
 		End If

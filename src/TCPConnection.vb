@@ -246,7 +246,7 @@ Public Class TCPConnection
         If LogAllMessagesToDebugFile Then
             ' CR and LF are escaped so each arrival stays on one log line.
             Dim logString = "TCPConnection:DataArrival: " & newMessage.Replace(vbCr, "\r").Replace(vbLf, "\n")
-            BRDebug.Append(logString)
+            ___BRDebug.Append(logString)
         End If
 
         ' Data is appended before parsing, so a message split across reads is joined here.
@@ -407,7 +407,7 @@ Public Class TCPConnection
         Const METHOD_DEBUG_MODE As DebugMode = DebugMode.LogAllMessagesToDebugFile
         EnterMethod2(METHOD_DEBUG_MODE)
         Dim paramDictionary As New Dictionary(Of String, String)
-        paramDictionary.Add("status", ToInvariantString(_Status))
+        paramDictionary.Add("status", ToInvariantString(CType(_Status, [Enum])))
 
         Try
             ' Raised before anything is torn down, so handlers can still use the connection. Their
@@ -725,15 +725,15 @@ Public Class TCPConnection
 
                 If _TcpClient Is Nothing Then
                     Dim debugMsg = "TcpClient is nothing, exiting loop"
-                    BRDebug.Append(debugMsg)
+                    ___BRDebug.Append(debugMsg)
                     Exit Do
                 End If
                 Dim debugMsg2 As String
                 debugMsg2 = $"Connecting to {_RemoteComputerAddress}:{_RemoteComputerPort}"
-                BRDebug.Append(debugMsg2)
+                ___BRDebug.Append(debugMsg2)
                 Await _TcpClient.ConnectAsync(_RemoteComputerAddress, _RemoteComputerPort)
                 debugMsg2 = "TcpClient.ConnectAsync request has completed"
-                BRDebug.Append(debugMsg2)
+                ___BRDebug.Append(debugMsg2)
                 Status = StatusEnum.Connected
                 RaiseEvent Connected(Me, Nothing)
 
@@ -749,7 +749,7 @@ Public Class TCPConnection
                         ' Any other socket error ends retrying. The connection is closed,
                         ' ConnectionException is raised, and then the error is reported.
                         Dim debugMsg = "Failed to connect (socketException) " & socketException.NativeErrorCode.ToString
-                        BRDebug.Append(debugMsg)
+                        ___BRDebug.Append(debugMsg)
                         CloseNetConnection()
                         RaiseEvent ConnectionException(Me, socketException)
 
@@ -762,7 +762,7 @@ Public Class TCPConnection
 
             Catch generalException As Exception
                 Dim debugMsg = "Failed to connect (generalException) " & generalException.ToString
-                BRDebug.Append(debugMsg)
+                ___BRDebug.Append(debugMsg)
                 CloseNetConnection()
                 RaiseEvent ConnectionException(Me, generalException)
 
@@ -802,7 +802,7 @@ Public Class TCPConnection
             End If
         Catch generalException As Exception
             Dim debugMsg = "Failed to get the network data stream (generalException) " & generalException.ToString
-            BRDebug.Append(debugMsg)
+            ___BRDebug.Append(debugMsg)
             CloseNetConnection()
 
             ReportError(Nothing, String.Format(GeneralResources.GeneralExceptionWhileReadingStreamForConnectionTo01Text, _RemoteComputerAddress, _RemoteComputerPort), generalException, True)
@@ -848,7 +848,7 @@ Public Class TCPConnection
                 Else
                     ' server has closed connection- report error
                     Dim debugMsg = "Read zero bytes from network stream - server terminated connection?"
-                    BRDebug.Append(debugMsg)
+                    ___BRDebug.Append(debugMsg)
                     CloseNetConnection()
                     Exit Do
                 End If
@@ -860,7 +860,7 @@ Public Class TCPConnection
                 Return True
             Catch socketException As SocketException
                 Dim debugMsg = "Failed to read data from stream (socketException) " & socketException.NativeErrorCode.ToString
-                BRDebug.Append(debugMsg)
+                ___BRDebug.Append(debugMsg)
                 ' The connection is closed for every socket error. The listed codes are only
                 ' excluded from reporting. The caller ignores the result and reconnects unless
                 ' cancelled.
@@ -878,7 +878,7 @@ Public Class TCPConnection
                 Return False
             Catch generalException As Exception
                 Dim debugMsg = "Failed to read data from stream (generalException) " & generalException.ToString
-                BRDebug.Append(debugMsg)
+                ___BRDebug.Append(debugMsg)
                 CloseNetConnection()
                 ReportError(Nothing, String.Format(GeneralResources.GeneralExceptionWhileConnectedTo01Text,
                                                    _RemoteComputerAddress, _RemoteComputerPort), generalException, True)

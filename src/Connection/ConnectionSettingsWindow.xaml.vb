@@ -99,7 +99,7 @@ Public Class SettingsWindow
 			Return
 		End If
 		Select Case conn.MyriadPlayoutMode
-			Case Settings.MyriadPlayoutModeEnum.Automation, Settings.MyriadPlayoutModeEnum.MultiStation, Settings.MyriadPlayoutModeEnum.LegacyPlayout, Settings.MyriadPlayoutModeEnum.SingleStation
+			Case Settings.MyriadPlayoutModeEnum.SingleStationEngine, Settings.MyriadPlayoutModeEnum.MultiStation, Settings.MyriadPlayoutModeEnum.MultiStationEngine, Settings.MyriadPlayoutModeEnum.SingleStation
 				' The check is > 0, so a colon in the first position is not treated as a port.
 				' PlayoutViaRES has no case body here, so only that mode accepts an address with a
 				' port.

@@ -34,7 +34,7 @@ Public MustInherit Class RemoteConnectionBase
                 ' Without an override the caption combines the station name with the part of
                 ' ComputerAddress before the first ':'. The station name falls back to the
                 ' localised unknown text when the remote information or its name is Nothing.
-                Dim ip As String = ModGeneral.ParseLine(Settings.ComputerAddress, 0, ":")
+                Dim ip As String = ModGeneral.ParseLine(Settings.ComputerAddress, 0, ":", 0)
                 Dim stationName As String = If(RemoteStationInformation?.StationName, Localisation.My.Resources.GeneralResources.UnknownText)
                 Return String.Format(MyriadDatabaseCore6.My.Resources.RemoteResources.ItemOnValueText, stationName, ip)
             End If

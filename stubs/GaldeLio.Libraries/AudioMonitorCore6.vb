@@ -1,0 +1,97 @@
+' Stand-in for the maker's GaldeLio.AudioMonitorCore6 library (not available here): only the
+' members the project uses. The settings keep their source and round-trip through XML for real;
+' there are no audio level devices here, so a monitor never starts and the settings dialog is not
+' shown (it answers as if cancelled).
+Imports System.Windows
+Imports System.Xml.Linq
+
+Namespace GaldeLio.AudioMonitorCore6
+
+    Public Class AudioMonitorShared
+        Public Shared Property DebugSettings As Common6.DebugConfig
+
+        Public Shared Sub SetDebugMode(config As Common6.DebugConfig)
+            DebugSettings = config
+        End Sub
+    End Class
+
+    Public Class AudioMonitorSource
+        Public Enum SourceTypeEnum
+            LineIn
+            RemoteTCP
+            RemoteWDM
+        End Enum
+
+        Public Property SourceType As SourceTypeEnum = SourceTypeEnum.LineIn
+    End Class
+
+    Public Class AudioMonitorSettings
+        Public Shared ReadOnly XmlNamespace As XNamespace = "http://schemas.galdelio.com/audioMonitor/2016/audioMonitorSettings"
+
+        Public Property Source As New AudioMonitorSource
+
+        Public Function GetXml(includeDefaults As Boolean) As XElement
+            Return New XElement(XmlNamespace + "audioMonitorSettings",
+                                New XElement(XmlNamespace + "sourceType", Source.SourceType.ToString()))
+        End Function
+
+        ''' <summary>
+        ''' Nothing, or a source type that is not known, leaves the settings as they are.
+        ''' </summary>
+        Public Sub SetXml(xml As XElement)
+            Dim sourceType As AudioMonitorSource.SourceTypeEnum
+            If [Enum].TryParse(xml?.Element(XmlNamespace + "sourceType")?.Value, sourceType) Then
+                Source.SourceType = sourceType
+            End If
+        End Sub
+    End Class
+
+    Public Class AudioMonitorMethods
+        Public Shared Function ShowSettings(owner As Window, settingsXml As XElement, allowSourceChange As Boolean, readOnlyMode As Boolean) As XElement
+            Return Nothing
+        End Function
+    End Class
+
+    Public MustInherit Class AudioMonitorBase
+        Protected ReadOnly Settings As AudioMonitorSettings
+
+        Protected Sub New(settings As AudioMonitorSettings)
+            Me.Settings = settings
+        End Sub
+
+        ''' <summary>
+        ''' False: no audio device is available to this stand-in.
+        ''' </summary>
+        Public Function StartupAsync() As Task(Of Boolean)
+            Return Task.FromResult(False)
+        End Function
+
+        Public Sub Shutdown()
+        End Sub
+    End Class
+
+    Public Class AudioMonitorLineIn
+        Inherits AudioMonitorBase
+
+        Public Sub New(settings As AudioMonitorSettings)
+            MyBase.New(settings)
+        End Sub
+    End Class
+
+    Public Class AudioMonitorRemoteTCP
+        Inherits AudioMonitorBase
+
+        Public Sub New(settings As AudioMonitorSettings)
+            MyBase.New(settings)
+        End Sub
+    End Class
+
+    Public Class AudioMonitorViewModel
+        Public ReadOnly Property AudioMonitor As AudioMonitorBase
+
+        Public Sub New(monitor As AudioMonitorBase)
+            AudioMonitor = monitor
+        End Sub
+    End Class
+
+End Namespace
