@@ -209,6 +209,17 @@ Public Class MainWindow
 	End Sub
 
 
+	''' <summary>
+	''' Each connection's view is made by the items template, where the markup compiler can't hook an
+	''' event of this project's own control, so its OpenInNewWindow is hooked up here once its host
+	''' loads; loading again does not hook it twice.
+	''' </summary>
+	Private Sub ConnectionViewHost_Loaded(sender As Object, e As RoutedEventArgs)
+		Dim hostedView = DirectCast(DirectCast(sender, Border).Child, ConnectionView)
+		RemoveHandler hostedView.OpenInNewWindow, AddressOf ConnectionControl_OnOpenInNewWindow
+		AddHandler hostedView.OpenInNewWindow, AddressOf ConnectionControl_OnOpenInNewWindow
+	End Sub
+
 	Private Sub ConnectionControl_OnOpenInNewWindow(sender As Object, e As RoutedEventArgs)
 		Dim originalConnectionView = TryCast(sender, ConnectionView)
 

@@ -1,5 +1,4 @@
 ' Stand-in for Prism (Prism.Commands, not served here): only what the project uses. No WPF types.
-Imports System.Globalization
 Imports System.Windows.Input
 
 Namespace Prism.Commands
@@ -87,9 +86,7 @@ Namespace Prism.Commands
 
         Private Shared Function ToT(parameter As Object) As T
             If parameter Is Nothing Then Return Nothing
-            If TypeOf parameter Is T Then Return DirectCast(parameter, T)
-            Dim target = If(Nullable.GetUnderlyingType(GetType(T)), GetType(T))
-            Return DirectCast(Convert.ChangeType(parameter, target, CultureInfo.InvariantCulture), T)
+            Return DirectCast(parameter, T)
         End Function
     End Class
 
