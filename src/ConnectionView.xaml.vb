@@ -167,9 +167,9 @@ Public Class ConnectionView
     End Sub
 
     Private Sub _PlayoutServiceConnection_ConnectionStateChanged(sender As PlayoutManagerClient, e As EventArgs) Handles _PlayoutServiceConnection.ConnectionStateChanged
-        ' Command availability depends on the connection state, so CanExecute is re-queried on
-        ' every change.
-        HelperWpf.RaiseAllDelegateCommandCanExecutes(Me)
+        ' Command availability depends on the connection state, so the hosting window's CanExecute
+        ' is re-queried on every change.
+        HelperWpf.RaiseAllDelegateCommandCanExecutes(Window.GetWindow(Me))
 
         ' Dispatcher.Invoke blocks until the UI thread runs the call, so it is skipped once
         ' shutdown has begun. Clearing SmartInfo on disconnect stops old data from staying on
