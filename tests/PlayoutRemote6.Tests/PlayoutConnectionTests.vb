@@ -144,6 +144,26 @@ Public Class PlayoutConnectionTests
     End Sub
 
     <Fact>
+    Public Sub QaeGoStartsTheChosenLogItemOnTheServer()
+        Dim server = StartServer("qae.test")
+        server.Log.Add(New LogItem With {.Reference = 5, .Title = "News"})
+        Try
+            Dim connection = Connect("qae.test")
+            Assert.False(connection.QaeGoCommand.CanExecute())
+
+            connection.RemoteQae.LogReference = 5
+            Assert.True(connection.QaeGoCommand.CanExecute())
+            connection.QaeGoCommand.Execute()
+
+            Dim started = Assert.Single(server.MediaPlayers.Players.Values)
+            Assert.Equal(5, started.LogReference)
+            Assert.True(started.State.IsPlaying)
+        Finally
+            server.Stop()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ConnectingLoadsTheFavouritesListsAndSelectsTheFirstPersonalSet()
         Dim server = StartServer("favourites.test")
         Try
