@@ -8,10 +8,10 @@ Imports System.Xml.Linq
 Namespace GaldeLio.AudioMonitorCore6
 
     Public Class AudioMonitorShared
-        Public Shared Property DebugSettings As Common6.DebugConfig
-
+        ''' <summary>
+        ''' This stand-in writes no debug log of its own, so the configuration is not kept.
+        ''' </summary>
         Public Shared Sub SetDebugMode(config As Common6.DebugConfig)
-            DebugSettings = config
         End Sub
     End Class
 

@@ -33,10 +33,10 @@ Namespace GaldeLio.Common6.UI
     End Class
 
     Public Class CommonUIShared
-        Public Shared Property DebugSettings As DebugConfig
-
+        ''' <summary>
+        ''' This stand-in writes no debug log of its own, so the configuration is not kept.
+        ''' </summary>
         Public Shared Sub SetDebugMode(config As DebugConfig)
-            DebugSettings = config
         End Sub
     End Class
 

@@ -51,10 +51,10 @@ Namespace GaldeLio.Common6
     End Class
 
     Public Class CommonShared
-        Public Shared Property DebugSettings As DebugConfig
-
+        ''' <summary>
+        ''' This stand-in writes no debug log of its own, so the configuration is not kept.
+        ''' </summary>
         Public Shared Sub SetDebugMode(config As DebugConfig)
-            DebugSettings = config
         End Sub
     End Class
 
@@ -266,10 +266,10 @@ End Namespace
 
 Namespace GaldeLio.Directory6
     Public Class DirectoryShared
-        Public Shared Property DebugSettings As Common6.DebugConfig
-
+        ''' <summary>
+        ''' This stand-in writes no debug log of its own, so the configuration is not kept.
+        ''' </summary>
         Public Shared Sub SetDebugMode(config As Common6.DebugConfig)
-            DebugSettings = config
         End Sub
     End Class
 End Namespace

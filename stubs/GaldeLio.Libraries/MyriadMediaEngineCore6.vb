@@ -81,10 +81,10 @@ End Namespace
 Namespace GaldeLio.MyriadMediaEngineCore6.UI
 
     Public Class MediaEngCoreUIShared
-        Public Shared Property DebugSettings As Common6.DebugConfig
-
+        ''' <summary>
+        ''' This stand-in writes no debug log of its own, so the configuration is not kept.
+        ''' </summary>
         Public Shared Sub SetDebugMode(config As Common6.DebugConfig)
-            DebugSettings = config
         End Sub
 
         ''' <summary>

@@ -8,10 +8,10 @@ Imports GaldeLio.MyriadMediaEngineCore6
 Namespace GaldeLio.MyriadDatabaseCore6.UI
 
     Public Class DbCoreUIShared
-        Public Shared Property DebugSettings As Common6.DebugConfig
-
+        ''' <summary>
+        ''' This stand-in writes no debug log of its own, so the configuration is not kept.
+        ''' </summary>
         Public Shared Sub SetDebugMode(config As Common6.DebugConfig)
-            DebugSettings = config
         End Sub
     End Class
 

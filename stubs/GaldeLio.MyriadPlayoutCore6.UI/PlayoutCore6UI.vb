@@ -11,10 +11,10 @@ Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 Namespace GaldeLio.MyriadPlayoutCore6.UI
 
     Public Class PlayoutCoreUIShared
-        Public Shared Property DebugSettings As Common6.DebugConfig
-
+        ''' <summary>
+        ''' This stand-in writes no debug log of its own, so the configuration is not kept.
+        ''' </summary>
         Public Shared Sub SetDebugMode(config As Common6.DebugConfig)
-            DebugSettings = config
         End Sub
     End Class
 
