@@ -17,11 +17,9 @@ Namespace GaldeLio.MyriadDatabaseCore6.UI
 
     Public Class MediaPlayerViewModel
         Public ReadOnly Property MediaPlayer As MediaPlayerBase
-        Public ReadOnly Property Preferences As PlayerPreferences
 
         Public Sub New(player As MediaPlayerBase, preferences As PlayerPreferences)
             MediaPlayer = player
-            Me.Preferences = preferences
         End Sub
     End Class
 
