@@ -53,10 +53,7 @@ Namespace GaldeLio.AudioMonitorCore6
     End Class
 
     Public MustInherit Class AudioMonitorBase
-        Protected ReadOnly Settings As AudioMonitorSettings
-
         Protected Sub New(settings As AudioMonitorSettings)
-            Me.Settings = settings
         End Sub
 
         ''' <summary>

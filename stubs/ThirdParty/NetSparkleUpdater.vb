@@ -77,15 +77,11 @@ End Namespace
 
 Namespace NetSparkleUpdater.SignatureVerifiers
 
+    ''' <summary>
+    ''' This stand-in never downloads an update, so there is no signature to check.
+    ''' </summary>
     Public Class DSAChecker
-        Private ReadOnly _mode As Enums.SecurityMode
-        Private ReadOnly _publicKey As String
-        Private ReadOnly _publicKeyFile As String
-
         Public Sub New(mode As Enums.SecurityMode, publicKey As String, publicKeyFile As String)
-            _mode = mode
-            _publicKey = publicKey
-            _publicKeyFile = publicKeyFile
         End Sub
     End Class
 
@@ -94,10 +90,7 @@ End Namespace
 Namespace NetSparkleUpdater.UI.WPF
 
     Public Class UIFactory
-        Private ReadOnly _applicationIcon As System.Windows.Media.ImageSource
-
         Public Sub New(applicationIcon As System.Windows.Media.ImageSource)
-            _applicationIcon = applicationIcon
         End Sub
 
         Public Property ProcessWindowAfterInit As Action(Of System.Windows.Window, UIFactory)
@@ -132,7 +125,6 @@ Namespace NetSparkleUpdater
 
         Private Shared ReadOnly SparkleNamespace As XNamespace = "http://www.andymatuschak.org/xml-namespaces/sparkle"
 
-        Private ReadOnly _signatureVerifier As SignatureVerifiers.DSAChecker
         Private _lastResult As UpdateInfo
         Private _loopCancel As CancellationTokenSource
 
@@ -142,7 +134,6 @@ Namespace NetSparkleUpdater
 
         Public Sub New(appcastUrl As String, signatureVerifier As SignatureVerifiers.DSAChecker)
             Me.AppCastUrl = appcastUrl
-            _signatureVerifier = signatureVerifier
         End Sub
 
         Public Property Configuration As Configurations.RegistryConfiguration
