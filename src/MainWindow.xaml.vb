@@ -55,15 +55,6 @@ Public Class MainWindow
 		' Restores the state saved when the window was last closed after a Yes at the prompt.
 		Me.WindowState = My.Settings.MainWindowState
 
-		' The switch is found case-insensitively anywhere in the command line; only a
-		' non-empty value overrides the saved connections.
-		If (System.Environment.CommandLine.IndexOf("/Connect", StringComparison.InvariantCultureIgnoreCase) >= 0) Then
-			Dim tempAddress = ModGeneral.GetStringSection2(System.Environment.CommandLine, "/Connect", "=", False, " ", True)
-			If (tempAddress > "") Then
-				_ConnectionAddressOverride = tempAddress
-			End If
-		End If
-
 		DisplayVersionHistoryInformation(False)
 
 		___BRDebug.ExitMethod2(DebugMode.Default, "", "MainWindow_Loaded", "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadPlayoutRemote6\MainWindow.xaml.vb", 68)
@@ -242,6 +233,15 @@ Public Class MainWindow
 		If Me.ClientConnections.Count > 0 Then
 			Await Me.CloseConnectionsAsync()
 			Me.ClientConnections.Clear()
+		End If
+
+		' The switch is found case-insensitively anywhere in the command line; only a
+		' non-empty value overrides the saved connections.
+		If (System.Environment.CommandLine.IndexOf("/Connect", StringComparison.InvariantCultureIgnoreCase) >= 0) Then
+			Dim tempAddress = ModGeneral.GetStringSection2(System.Environment.CommandLine, "/Connect", "=", False, " ", True)
+			If (tempAddress > "") Then
+				_ConnectionAddressOverride = tempAddress
+			End If
 		End If
 
 		Dim newConnections As New List(Of RemoteConnectionBase)
