@@ -124,6 +124,13 @@ Namespace GaldeLio.MyriadPlayoutCore6
             End Set
         End Property
 
+        ''' <summary>
+        ''' Reloads the current set; the favourites view's Refresh button calls it.
+        ''' </summary>
+        Public Sub Refresh()
+            RefreshSet()
+        End Sub
+
         Protected MustOverride Sub RefreshSet()
         Public MustOverride Function CueFavouriteAsync(item As FavouriteItemViewModel, playMode As FavouritesPreferences.PlayModeEnum, silentMode As Boolean) As Task(Of MediaPlayerBase)
         Public MustOverride Function PlayFavouriteAsync(item As FavouriteItemViewModel, playMode As FavouritesPreferences.PlayModeEnum, silentMode As Boolean) As Task(Of MediaPlayerBase)

@@ -24,6 +24,19 @@ Public Class PlayoutConnectionTests
         Return player
     End Function
 
+    ''' <summary>
+    ''' The server lists personal sets with these titles and holds the contents of the first.
+    ''' </summary>
+    Private Shared Function ServePersonalSets(server As PlayoutServer, ParamArray titles As String()) As FavouritesSetsList
+        Dim personal As New FavouritesSetsList
+        For Each title In titles
+            personal.Items.Add(New FavouritesSetListItem With {.Title = title, .SetType = DbCoreShared.FavouritesTypeEnum.Personal})
+        Next
+        server.FavouritesSetsLists(DbCoreShared.FavouritesTypeEnum.Personal) = personal
+        server.FavouritesSets.Add(New FavouritesSet(DbCoreShared.FavouritesTypeEnum.Personal, Nothing, 0) With {.Title = titles(0)})
+        Return personal
+    End Function
+
     Private Shared Function Connect(address As String) As Playout6Connection
         Dim connection As New Playout6Connection(New Settings(address) With {.MyriadPlayoutMode = Settings.MyriadPlayoutModeEnum.SingleStation})
         Assert.True(connection.StartConnectionAsync(True).Wait(TimeSpan.FromSeconds(10)))
@@ -167,11 +180,7 @@ Public Class PlayoutConnectionTests
     Public Sub ConnectingLoadsTheFavouritesListsAndSelectsTheFirstPersonalSet()
         Dim server = StartServer("favourites.test")
         Try
-            Dim personal As New FavouritesSetsList
-            personal.Items.Add(New FavouritesSetListItem With {.Title = "Morning", .SetType = DbCoreShared.FavouritesTypeEnum.Personal})
-            personal.Items.Add(New FavouritesSetListItem With {.Title = "Evening", .SetType = DbCoreShared.FavouritesTypeEnum.Personal})
-            server.FavouritesSetsLists(DbCoreShared.FavouritesTypeEnum.Personal) = personal
-            server.FavouritesSets.Add(New FavouritesSet(DbCoreShared.FavouritesTypeEnum.Personal, Nothing, 0) With {.Title = "Morning"})
+            Dim personal = ServePersonalSets(server, "Morning", "Evening")
 
             Dim model = Connect("favourites.test").RemoteFavouritesModel
 
@@ -179,6 +188,26 @@ Public Class PlayoutConnectionTests
             Assert.NotNull(model.SharedSets)
             Assert.NotNull(model.NetworkSets)
             Assert.Equal("Morning", model.CurrentSet.Title)
+        Finally
+            server.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RefreshingFetchesTheCurrentSetAgainFromTheServer()
+        Dim server = StartServer("refresh.test")
+        Try
+            ServePersonalSets(server, "Morning")
+            Dim model = Connect("refresh.test").RemoteFavouritesModel
+            Dim edited As New FavouritesSet(DbCoreShared.FavouritesTypeEnum.Personal, Nothing, 0) With {.Title = "Morning"}
+            server.FavouritesSets(0) = edited
+            Dim refreshed As New Threading.ManualResetEventSlim
+            AddHandler model.PropertyChanged, Sub(sender, e) If e.PropertyName = NameOf(model.CurrentSet) Then refreshed.Set()
+
+            model.Refresh()
+
+            Assert.True(refreshed.Wait(TimeSpan.FromSeconds(10)))
+            Assert.Same(edited, model.CurrentSet)
         Finally
             server.Stop()
         End Try
