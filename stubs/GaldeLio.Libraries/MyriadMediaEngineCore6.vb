@@ -1,6 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadMediaEngineCore6 library (not available here): only the
 ' members the project uses. A media player here plays no audio: it holds its state and volume,
 ' and a fade really moves the volume to its target over the fade's duration.
+Imports System.ComponentModel
 Imports System.Windows
 
 Namespace GaldeLio.MyriadMediaEngineCore6
@@ -12,13 +13,27 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     End Class
 
     Public Class MediaPlayerBase
+        Implements INotifyPropertyChanged
+
+        Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+
         Public Property MediaId As Integer
         Public Property LogReference As Integer
         Public Property IsFadeOutClosing As Boolean
+
+        Private _CurrentVolume As Single = 100
         ''' <summary>
         ''' Percent, 0 to 100.
         ''' </summary>
-        Public Property CurrentVolume As Single = 100
+        Public Property CurrentVolume As Single
+            Get
+                Return _CurrentVolume
+            End Get
+            Set(value As Single)
+                _CurrentVolume = value
+                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(CurrentVolume)))
+            End Set
+        End Property
         Public Property State As New MediaPlayerState
 
         ''' <summary>
