@@ -1,8 +1,9 @@
 ' Stand-in for the maker's GaldeLio.AudioMonitorCore6 library (not available here): only the
-' members the project uses. The settings keep their source and round-trip through XML for real;
-' there are no audio level devices here, so a monitor never starts and the settings dialog is not
-' shown (it answers as if cancelled).
+' members the project uses. The settings keep their source and round-trip through XML for real,
+' and the settings dialog is a plain one built in code; there are no audio level devices here, so a
+' monitor never starts.
 Imports System.Windows
+Imports System.Windows.Controls
 Imports System.Xml.Linq
 
 Namespace GaldeLio.AudioMonitorCore6
@@ -47,8 +48,21 @@ Namespace GaldeLio.AudioMonitorCore6
     End Class
 
     Public Class AudioMonitorMethods
+        ''' <summary>
+        ''' A dialog with the settings' source type, which can be changed only when allowSourceChange
+        ''' and not readOnlyMode. OK answers the settings XML, Cancel Nothing.
+        ''' </summary>
         Public Shared Function ShowSettings(owner As Window, settingsXml As XElement, allowSourceChange As Boolean, readOnlyMode As Boolean) As XElement
-            Return Nothing
+            Dim settings As New AudioMonitorSettings
+            settings.SetXml(settingsXml)
+            Dim sourceTypeBox As New ComboBox With {.ItemsSource = [Enum].GetValues(GetType(AudioMonitorSource.SourceTypeEnum)), .SelectedItem = settings.Source.SourceType,
+                                                    .IsEnabled = allowSourceChange AndAlso Not readOnlyMode, .MinWidth = 200}
+            Dim content As New StackPanel
+            content.Children.Add(New TextBlock With {.Text = "Source type"})
+            content.Children.Add(sourceTypeBox)
+            If Not Common6.UI.StandInDialog.ShowDialog("VU Settings", content, owner) Then Return Nothing
+            settings.Source.SourceType = CType(sourceTypeBox.SelectedItem, AudioMonitorSource.SourceTypeEnum)
+            Return settings.GetXml(True)
         End Function
     End Class
 

@@ -71,9 +71,22 @@ Namespace GaldeLio.Common6
 
     Public Class Profiles
         ''' <summary>
-        ''' The profile picker is a stand-in, so one profile is used unless /Profile= names another.
+        ''' True when more than one profile folder exists.
         ''' </summary>
-        Public Shared ReadOnly Property IsMultiProfilesEnabled As Boolean = False
+        Public Shared ReadOnly Property IsMultiProfilesEnabled As Boolean
+            Get
+                Return GetProfileNames().Count > 1
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The names of the folders in the one where GetMyriadLocalFilesDirectory keeps each profile.
+        ''' </summary>
+        Friend Shared Function GetProfileNames() As List(Of String)
+            Dim profilesFolder = IO.Path.GetDirectoryName(MyriadMediaEngineCore6.MediaEngCoreShared.GetMyriadLocalFilesDirectory("Profile1", MyriadMediaEngineCore6.MediaEngCoreShared.MyriadVersionEnum.Myriad6))
+            If Not IO.Directory.Exists(profilesFolder) Then Return New List(Of String)
+            Return IO.Directory.GetDirectories(profilesFolder).Select(Function(folder) IO.Path.GetFileName(folder)).ToList()
+        End Function
     End Class
 
     Public Class BRRegistry
