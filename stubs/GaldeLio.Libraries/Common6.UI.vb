@@ -92,7 +92,7 @@ Namespace GaldeLio.Common6.UI
             Dim previousShutdownMode = If(app?.ShutdownMode, ShutdownMode.OnLastWindowClose)
             If app IsNot Nothing Then app.ShutdownMode = ShutdownMode.OnExplicitShutdown
             Try
-                Return dialog.ShowDialog() = True
+                Return dialog.ShowDialog().GetValueOrDefault()
             Finally
                 If app IsNot Nothing Then app.ShutdownMode = previousShutdownMode
             End Try
