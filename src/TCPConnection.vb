@@ -313,8 +313,8 @@ Public Class TCPConnection
             End If
 
             ' Case-insensitive, so a closing tag that differs in case from the opening tag still
-            ' ends the message.
-            Dim ind = _NetworkBuffer.IndexOf(delimitingText, StringComparison.InvariantCultureIgnoreCase)
+            ' ends the message. Ordinal, so a NUL terminator is matched as a character.
+            Dim ind = _NetworkBuffer.IndexOf(delimitingText, StringComparison.OrdinalIgnoreCase)
 
             ' The message is incomplete, so the buffer is kept for the next call.
             If ind < 0 Then Exit Sub
@@ -344,9 +344,10 @@ Public Class TCPConnection
                 Select Case firstTextWord
                     ' The first word is upper-cased, so "+connected" also matches.
                     ' ServerInformation is set before the events so handlers see the new value.
-                    ' MessageReceived is still raised for this line.
+                    ' MessageReceived is still raised for this line. A line with no text after
+                    ' the word gives empty ServerInformation.
                     Case "+CONNECTED"
-                        Me.ServerInformation = extractedMessage.Substring(firstSpace + 1)
+                        Me.ServerInformation = extractedMessage.Substring(Math.Min(firstSpace + 1, extractedMessage.Length))
                         RaiseEvent ServerInformationRecieved(Me, Nothing)
                 End Select
                 RaiseEvent MessageReceived(Me, New MessageEventArgs(extractedMessage))
@@ -626,7 +627,8 @@ Public Class TCPConnection
         If _TcpClient IsNot Nothing Then
             Dim client = _TcpClient
             ' Same target and really connected means there is nothing to do. Same target but not
-            ' connected means tearing down first, so the new attempt starts from Disconnected.
+            ' connected, or another target, means tearing down first, so the new attempt starts
+            ' from Disconnected.
             If computerAddress = _RemoteComputerAddress And
                 computerPort = _RemoteComputerPort Then
                 ' already trying to connect to the server
@@ -639,6 +641,9 @@ Public Class TCPConnection
                     ' destroy the winsock control to return everything to a known state
                     StopConnection()
                 End If
+            Else
+                ' another server- the old connection and its read loop end here
+                StopConnection()
             End If
         End If
 
@@ -648,28 +653,31 @@ Public Class TCPConnection
         Dim connectedOnce As Boolean = False
 
         ' A fresh source is created for each start. StopConnection cancels it, and that is the
-        ' only way the loop below ends after a successful connect.
+        ' only way the loop below ends after a successful connect. The loop keeps its own source,
+        ' so a later start that replaces the field cannot keep this loop reconnecting.
         _CancelationTokenSource = New Threading.CancellationTokenSource()
+        Dim cancelationTokenSource = _CancelationTokenSource
 
         Do
 
             ' DoConnectAsync returns False on a non-retryable error or when cancelled before
             ' connecting. Either ends the whole method.
-            If Not Await DoConnectAsync(_CancelationTokenSource.Token, silentMode) Then
+            If Not Await DoConnectAsync(cancelationTokenSource.Token, silentMode) Then
                 ExitMethod2(METHOD_DEBUG_MODE, "Failed to connect, Result:False")
                 Exit Sub
             End If
 
             connectedOnce = True
 
-            Await DoNetworkLoopAsync(_CancelationTokenSource.Token)
+            Await DoNetworkLoopAsync(cancelationTokenSource.Token)
 
 
             ' The read loop also ends when the server closes or a read fails. Without cancellation
             ' that means reconnecting.
-            If Not _CancelationTokenSource.IsCancellationRequested Then Continue Do
+            If Not cancelationTokenSource.IsCancellationRequested Then Continue Do
 
-            If _Status >= StatusEnum.Connected Then
+            ' A later start that replaced the source owns the connection now, so it is left open.
+            If _Status >= StatusEnum.Connected AndAlso cancelationTokenSource Is _CancelationTokenSource Then
 
                 CloseNetConnection()
 
@@ -701,6 +709,9 @@ Public Class TCPConnection
 
         _NetworkBuffer = ""
 
+        ' A client left by a read loop that ended without closing it is closed before it is
+        ' replaced.
+        _TcpClient?.Close()
         ' IPv4 only. NoDelay disables Nagle so short commands go out at once. ReceiveBufferSize is
         ' read only here, so changes apply from the next connection.
         _TcpClient = New Net.Sockets.TcpClient(AddressFamily.InterNetwork) With {
@@ -852,6 +863,11 @@ Public Class TCPConnection
                     CloseNetConnection()
                     Exit Do
                 End If
+            Catch stopped As Exception When ct.IsCancellationRequested
+                ' StopConnection cancelled this loop and then closed its socket. A later start may
+                ' already own the client, buffer and status, so none of them is touched here.
+                ExitMethod2(METHOD_DEBUG_MODE, "Cancelled")
+                Return True
             Catch objectDisposed As ObjectDisposedException
                 ' this is raised when we close the socket from a different thread
                 _NetworkBuffer = ""
@@ -981,9 +997,13 @@ Public Class TCPConnection
 
         Dim t As Task(Of Boolean) = SendMessageAsync(message, silentMode, ct)
         Dim timeoutTask As Task = Task.Delay(timeout)
-        Dim cancelTask As Task = Task.Delay(-1, ct) ' Seems waste, doesnt stop the cancellation.
+        ' The delay waits on a linked source, disposed below, so it is not left registered on a
+        ' token that lives on.
+        Dim cancelSource = Threading.CancellationTokenSource.CreateLinkedTokenSource(ct)
+        Dim cancelTask As Task = Task.Delay(-1, cancelSource.Token) ' Seems waste, doesnt stop the cancellation.
         ' Whichever of send, timeout or cancellation finishes first wins.
         Dim t2 = Await Task.WhenAny(t, timeoutTask, cancelTask)
+        cancelSource.Dispose()
 
         If t2 Is t Then
             Return Await t

@@ -61,6 +61,10 @@ Public Class TcpMessagingTests
 
             Assert.Equal({"+CONNECTED Studio Server 6", "READY"}, peer.WaitForMessages(2))
             Assert.Equal("Studio Server 6", peer.Connection.ServerInformation)
+
+            peer.Send("+CONNECTED" & vbNullChar & "DONE" & vbNullChar)
+            Assert.Equal({"+CONNECTED", "DONE"}, peer.WaitForMessages(2))
+            Assert.Equal("", peer.Connection.ServerInformation)
         End Using
     End Sub
 
@@ -71,6 +75,22 @@ Public Class TcpMessagingTests
             peer.Send("REPLY,<Data id=""1"">a" & vbNullChar & "b</Data>" & vbNullChar & "NEXT" & vbNullChar)
 
             Assert.Equal({"REPLY,<Data id=""1"">a" & vbNullChar & "b</Data>", "NEXT"}, peer.WaitForMessages(2))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StartingAConnectionToAnotherServerClosesTheFirstAndReadsFromTheOther()
+        Using first As New ConnectedPeer()
+            first.Send("HELLO" & vbNullChar)
+            Assert.Equal({"HELLO"}, first.WaitForMessages(1))
+
+            Using other As New ConnectedPeer(first.Connection)
+                Assert.True(first.ClosedByClient())
+                other.Send("READY" & vbNullChar)
+                Assert.Equal({"READY"}, other.WaitForMessages(1))
+                Thread.Sleep(1000)
+                Assert.False(other.HasAnotherConnection())
+            End Using
         End Using
     End Sub
 
@@ -97,9 +117,11 @@ Public Class TcpMessagingTests
         Private ReadOnly _Server As TcpClient
         Private ReadOnly _Messages As New Concurrent.BlockingCollection(Of String)
         Private ReadOnly _Context As New WpfFreeContext()
-        Public ReadOnly Connection As New TCPConnection(False)
+        Public ReadOnly Connection As TCPConnection
 
-        Public Sub New()
+        ''' <param name="existing">An already started connection to move to this listener.</param>
+        Public Sub New(Optional existing As TCPConnection = Nothing)
+            Connection = If(existing, New TCPConnection(False))
             _Listener.Start()
             AddHandler Connection.MessageReceived, Sub(sender, e) _Messages.Add(e.MessageText)
             Dim accepted = _Listener.AcceptTcpClientAsync()
@@ -112,6 +134,15 @@ Public Class TcpMessagingTests
             Dim bytes = Encoding.Default.GetBytes(text)
             _Server.GetStream().Write(bytes, 0, bytes.Length)
         End Sub
+
+        Public Function ClosedByClient() As Boolean
+            _Server.ReceiveTimeout = CInt(WaitLimit.TotalMilliseconds)
+            Return _Server.GetStream().Read(New Byte(0) {}, 0, 1) = 0
+        End Function
+
+        Public Function HasAnotherConnection() As Boolean
+            Return _Listener.Pending()
+        End Function
 
         Public Function WaitForMessages(count As Integer) As String()
             Dim result As New List(Of String)
