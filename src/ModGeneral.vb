@@ -326,8 +326,8 @@ Module ModGeneral
 
     ''' <summary>
     ''' inString must not be Nothing. Single quotes are doubled for use inside a '...' literal, and
-    ''' brackets in the input come out unchanged. Example for a SQL Server LIKE: 50%_o'k becomes
-    ''' 50[%][_]o''k.
+    ''' brackets in the input come out unchanged, but for an opening bracket in a SQL Server LIKE,
+    ''' which becomes [[]. Example for a SQL Server LIKE: 50%_o'k becomes 50[%][_]o''k.
     ''' </summary>
     Public Function EscapeSqlText(inString As String, isSqlServer As Boolean, Optional IsLIKEquery As Boolean = False) As String
         inString = inString. _
@@ -342,7 +342,8 @@ Module ModGeneral
             If IsLIKEquery Then
                 inString = inString. _
                     Replace("%", "[%]"). _
-                    Replace("_", "[_]")
+                    Replace("_", "[_]"). _
+                    Replace(Chr(1), "[[]")
             End If
         Else
             inString = inString. _
@@ -576,7 +577,7 @@ Module ModGeneral
         process.EnableRaisingEvents = True
         AddHandler process.Exited, Function(sender, args) tcs.TrySetResult(Nothing)
         If cancellationToken.CanBeCanceled Then
-            cancellationToken.Register(Sub() tcs.SetCanceled())
+            cancellationToken.Register(Sub() tcs.TrySetCanceled())
         End If
 
         ' HasExited is checked again after the handler is attached, to cover an exit between the
