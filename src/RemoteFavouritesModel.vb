@@ -165,8 +165,8 @@ Public Class RemoteFavouritesModel
             ' favourites
             Me.PersonalSets = Await c.FavouritesGetSetsListAsync(DbCoreShared.FavouritesTypeEnum.Personal)
             ' might need to also load the first favourites set
-            If Me.PersonalSets Is Nothing Then
-                ' An empty personal list leaves CurrentSet as it was.
+            If Me.PersonalSets Is Nothing OrElse Not Me.PersonalSets.HasItems Then
+                ' A user with no personal sets is shown none of the previous user's.
                 Me.CurrentSet = Nothing
             ElseIf Me.PersonalSets.HasItems Then
                 Await Me.SelectSetAsync(Me.PersonalSets.Items.FirstOrDefault())

@@ -175,7 +175,8 @@ Public Class RemoteSplitLogView
 
             ' Without a sender there is no client to read from, so the notification is ignored.
             If sender Is Nothing Then
-                ExitMethod2(debugLevel, "No Sender")
+                ' Finally writes the exit line.
+                Append("No Sender", debugLevel, DebugIndent.None)
                 Exit Sub
 
             End If
@@ -243,6 +244,7 @@ Public Class RemoteSplitLogView
                 End Select
 
             Catch ex As Exception
+                ReportError("handling a split break notification", ex, True)
 
             End Try
 
@@ -275,6 +277,7 @@ Public Class RemoteSplitLogView
             End If
 
         Catch ex As Exception
+            ReportError("setting the recieved break information into the Log View", ex, True)
 
         End Try
     End Function
@@ -299,10 +302,11 @@ Public Class RemoteSplitLogView
         'check if there is a current task
         If _DisplayTask IsNot Nothing Then
             'if it is not complete we need to wait for it to complete as this is an async event
-            If Not _DisplayTask.IsCompleted Then
+            ' Another waiter may have started a newer read meanwhile, so this waits until none runs.
+            While Not _DisplayTask.IsCompleted
                 Await _DisplayTask
 
-            End If
+            End While
 
         End If
 

@@ -370,11 +370,15 @@ Public MustInherit Class RemoteConnectionBase
     End Function
 
     ''' <summary>
-    ''' The returned task is not awaited, so the command returns before the connection has finished
-    ''' starting.
+    ''' The command returns before the connection has finished starting. A failure is reported
+    ''' when the start ends.
     ''' </summary>
-    Friend Sub StartConnection()
-        StartConnectionAsync(False)
+    Friend Async Sub StartConnection()
+        Try
+            Await StartConnectionAsync(False)
+        Catch ex As Exception
+            ReportError("starting the connection", ex, False)
+        End Try
     End Sub
 
     Public Event ConnectionStarted(sender As RemoteConnectionBase, e As EventArgs)
@@ -463,18 +467,18 @@ Public MustInherit Class RemoteConnectionBase
 
         ' If any counted player sits above the minimum, this press only aligns levels. If no
         ' player has content, minVolume stays at 100 and this branch sets every non-closing player
-        ' to 80.
+        ' above 80 to 80.
         If MediaPlayersViewModel.Players.Where(Function(p) (p.MediaPlayer.State.HasContent AndAlso Not p.MediaPlayer.IsFadeOutClosing) And Not p.MediaPlayer.CurrentVolume.Equals(minVolume)).Count > 0 Then
             newVolumePercent = minVolume
         Else
             newVolumePercent = ToRange(minVolume - VOLUME_NUDGE_PERCENT, 0.0, 100.0)
         End If
 
-        ' Set that new volume percent
+        ' Set that new volume percent. A decrease never raises a player.
         For Each mediaPlayerVM In MediaPlayersViewModel.Players
             With mediaPlayerVM.MediaPlayer
                 If Not .IsFadeOutClosing Then
-                    If Not newVolumePercent.Equals(.CurrentVolume) Then
+                    If newVolumePercent < .CurrentVolume Then
                         If .State.IsPlaying Then
                             .FadeToAsync(.State.PlayedTimeActual, VolumeNudgeDuration, newVolumePercent)
                         Else
@@ -515,9 +519,8 @@ Public MustInherit Class RemoteConnectionBase
     Protected MustOverride Function DoStartConnectionWorkAsync(silentMode As Boolean) As Task(Of Boolean)
     ''' <summary>
     ''' The audio monitor starts on a worker task after 500 ms, in parallel with the subclass
-    ''' connection work. ConnectionStarted is raised only after both finish, and the result is
-    ''' always True whatever DoStartConnectionWorkAsync returns. Settings must be set before this is
-    ''' called.
+    ''' connection work. ConnectionStarted is raised and True returned only after both finish and
+    ''' DoStartConnectionWorkAsync succeeded. Settings must be set before this is called.
     ''' </summary>
     Friend Async Function StartConnectionAsync(silentMode As Boolean) As Task(Of Boolean)
         Dim tasks As New List(Of Task)()
@@ -535,20 +538,24 @@ Public MustInherit Class RemoteConnectionBase
 
             If AudioMonitor IsNot Nothing Then
                 ' The lambda reads _AudioMonitor when it runs, after the delay, rather than
-                ' capturing the monitor created above.
+                ' capturing the monitor created above. A close during the delay clears it, and
+                ' then nothing is started.
                 tasks.Add(Task.Run(Async Function()
                                        Await Task.Delay(500)
-                                       Return Await _AudioMonitor.StartupAsync()
+                                       Dim monitor = _AudioMonitor
+                                       Return monitor IsNot Nothing AndAlso Await monitor.StartupAsync()
                                    End Function))
             End If
         End If
 
         ' Do work
-        tasks.Add(DoStartConnectionWorkAsync(silentMode))
+        Dim work = DoStartConnectionWorkAsync(silentMode)
+        tasks.Add(work)
 
         ' If either task faults, WhenAll rethrows, so ConnectionStarted is not raised and nothing
         ' is returned.
         Await Task.WhenAll(tasks)
+        If Not work.Result Then Return False
 
         RaiseEvent ConnectionStarted(Me, New EventArgs())
 
@@ -561,8 +568,8 @@ Public MustInherit Class RemoteConnectionBase
     ''' ConnectionClosed is raised only after that work completes.
     ''' </summary>
     Private Async Sub CloseConnectionAsync()
-        ' Audio monitor
-        If Settings.VuMetersEnabled AndAlso _AudioMonitor IsNot Nothing Then
+        ' Audio monitor, shut down even if VU meters were turned off while it ran
+        If _AudioMonitor IsNot Nothing Then
             If _AudioMonitor IsNot Nothing Then
                 _AudioMonitor.Shutdown()
             End If
