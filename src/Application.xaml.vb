@@ -67,7 +67,7 @@ Public Class Application
         Dim brushTabStripHeader_Fill = New SolidColorBrush(colorTabStripHeader_FillColor)
 
         ' There is theming issues with resourcing the tabcontrol canvas so we'll add in the content from the resources file
-        Application.Current.Resources("TabStripHeaderColor") = tabBackColour
+        Application.Current.Resources("TabStripHeaderColor") = colorTabStripHeader_FillColor
         Application.Current.Resources("TabStripHeaderBrush") = brushTabStripHeader_Fill
 
         Dim tabHeadingBrush = New SolidColorBrush(Office2019Palette.Palette.MainForegroundColor)

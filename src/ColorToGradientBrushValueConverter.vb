@@ -86,7 +86,7 @@ Public Class ColorToGradientBrushValueConverter
                             .StartPoint = New Point(0.5, 0)
                             .EndPoint = New Point(0.5, 1)
                             hilightStopColor = Color.Multiply(key, 0.5)
-                            stopColor.A = 255
+                            hilightStopColor.A = 255
                             ' The bump has the darkest colour at both edges, the darker colour at
                             ' 0.1 and 0.9, and the key colour at the centre.
                             .GradientStops.Add(New GradientStop(hilightStopColor, 0))

@@ -76,8 +76,9 @@ Public Class ConnectionView
 
         With currentUser.Preferences.Players
             .ShowWaveForm = False
-            .ShowCurrentVolumeMiniPlayers = RemoteConnection.Settings.ShowMediaPlayerVolume
-            .ShowLargeCurrentVolumeMiniPlayers = RemoteConnection.Settings.ShowLargeMediaPlayerVolume
+            ' A cleared connection (Nothing) shows no volumes.
+            .ShowCurrentVolumeMiniPlayers = If(RemoteConnection?.Settings.ShowMediaPlayerVolume, False)
+            .ShowLargeCurrentVolumeMiniPlayers = If(RemoteConnection?.Settings.ShowLargeMediaPlayerVolume, False)
         End With
         MediaPlayersControl.CurrentUser = currentUser
 
@@ -87,7 +88,7 @@ Public Class ConnectionView
 
         SmartInfoControl.TilePreferences = tilePreferences
         SmartInfoControl.CurrentUser = currentUser
-        FavouritesControl.TilePreferences = RemoteConnection.FavouritesTilePreferences
+        FavouritesControl.TilePreferences = RemoteConnection?.FavouritesTilePreferences
 
         If TypeOf value Is Playout6Connection Then
             Dim thisPlayout6Connection As Playout6Connection = DirectCast(value, Playout6Connection)
@@ -123,6 +124,9 @@ Public Class ConnectionView
                 .DatabaseSettings = _PlayoutServiceConnection.MyriadDatabaseSettings
                 .StationSettings = _PlayoutServiceConnection.MyriadStationSettings
             End With
+        Else
+            ' Any other connection, or none, unhooks the previous playout client's handlers.
+            _PlayoutServiceConnection = Nothing
         End If
 
         ' The monitor may not exist yet. If it appears later, it is picked up by the AudioMonitor

@@ -22,10 +22,9 @@ Imports System.Windows
 
         Dim val As Double = value
 
-        If IsNumeric(parameter) Then
+        If IsNumeric(parameter) AndAlso Not TypeOf parameter Is String Then
 
-            ' A string that IsNumeric accepts takes this branch and is converted with the current
-            ' culture, not InvariantCulture.
+            ' Strings take the other branch, where they are parsed with InvariantCulture.
             Dim param As Double = parameter
             Return val * param
 

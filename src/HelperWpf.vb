@@ -72,17 +72,19 @@ Module HelperWpf
         dpiY = dpiObj.DpiScaleY
 
         'Make sure window will fit on editing display
-        Dim workingArea = Forms.Screen.FromPoint(New System.Drawing.Point(CInt(window.Left + window.Width / 2), CInt(window.Top + window.Height / 2))).WorkingArea
+        ' The window's centre is turned from DIPs into device pixels to find its screen.
+        Dim workingArea = Forms.Screen.FromPoint(New System.Drawing.Point(CInt((window.Left + window.Width / 2) * dpiX), CInt((window.Top + window.Height / 2) * dpiY))).WorkingArea
 
-        ' Example: 800 DIPs tall at 1.5 is 1200 px, over a 1040 px working area, so Height becomes
-        ' (1040 - 256) / 1.5 ≈ 522.7 and Top becomes 128 / 1.5 ≈ 85.3.
+        ' Example: 800 DIPs tall at 1.5 is 1200 px, over a 1040 px working area starting at 0, so
+        ' Height becomes (1040 - 256) / 1.5 ≈ 522.7 and Top becomes 128 / 1.5 ≈ 85.3. The offsets
+        ' are taken from the working area's own edge, so the window stays on its monitor.
         If (winHeight * dpiY) >= workingArea.Height Then
             window.Height = (workingArea.Height - WINDOWSIZE_VERT_OFFSET * 2) / dpiY 'Window is taller than on screen
-            window.Top = WINDOWSIZE_VERT_OFFSET / dpiY
+            window.Top = (workingArea.Top + WINDOWSIZE_VERT_OFFSET) / dpiY
         End If
         If (winWidth * dpiX) >= workingArea.Width Then
             window.Width = (workingArea.Width - WINDOWSIZE_HORZ_OFFSET * 2) / dpiX 'Window is wider than on screen
-            window.Left = WINDOWSIZE_HORZ_OFFSET / dpiX
+            window.Left = (workingArea.Left + WINDOWSIZE_HORZ_OFFSET) / dpiX
         End If
 
     End Sub
@@ -229,11 +231,26 @@ Module HelperWpf
                 Return MessageBox.Show(messageBoxText, caption, button, icon)
             ElseIf Application.Current.Dispatcher.CheckAccess() Then
                 'same threads, so we can use this simplified show method
-                Return MessageBox.Show(New Window With {.Topmost = True}, messageBoxText, caption, button, icon)
+                Return ShowOverTopmostOwner(Function(owner) MessageBox.Show(owner, messageBoxText, caption, button, icon))
             Else
                 'we are on different thread
-                Return Application.Current.Dispatcher.Invoke(Of MessageBoxResult)(Function() MessageBox.Show(New Window With {.Topmost = True}, messageBoxText, caption, button, icon))
+                Return Application.Current.Dispatcher.Invoke(Of MessageBoxResult)(Function() ShowOverTopmostOwner(Function(owner) MessageBox.Show(owner, messageBoxText, caption, button, icon)))
             End If
+        End Function
+
+        ''' <summary>
+        ''' The hidden owner is given a handle, so the box really is owned by a topmost window, and
+        ''' is closed once the box is answered, so it does not stay among the application's
+        ''' windows.
+        ''' </summary>
+        Private Shared Function ShowOverTopmostOwner(show As Func(Of Window, MessageBoxResult)) As MessageBoxResult
+            Dim owner As New Window With {.Topmost = True}
+            Try
+                Call New Interop.WindowInteropHelper(owner).EnsureHandle()
+                Return show(owner)
+            Finally
+                owner.Close()
+            End Try
         End Function
 
         ''' <summary>
@@ -248,11 +265,11 @@ Module HelperWpf
             OrElse Application.Current.Dispatcher.CheckAccess() Then
 
                 'same threads, so we can use this simplified show method
-                Return MessageBox.Show(New Window With {.Topmost = True}, messageBoxText, caption, button, icon, defaultResult)
+                Return ShowOverTopmostOwner(Function(owner) MessageBox.Show(owner, messageBoxText, caption, button, icon, defaultResult))
 
             Else
                 'we are on different thread
-                Return Application.Current.Dispatcher.Invoke(Of MessageBoxResult)(Function() MessageBox.Show(New Window With {.Topmost = True}, messageBoxText, caption, button, icon, defaultResult))
+                Return Application.Current.Dispatcher.Invoke(Of MessageBoxResult)(Function() ShowOverTopmostOwner(Function(owner) MessageBox.Show(owner, messageBoxText, caption, button, icon, defaultResult)))
 
             End If
 
@@ -325,6 +342,7 @@ Module HelperWpf
             Dim screenPoint As Point
             Dim pres As PresentationSource
             Dim pt As Point
+            Dim elementWidth, elementHeight As Double
             ' If the element has no presentation source, the exception lands in the catch and the
             ' window keeps its position.
             Try
@@ -338,11 +356,13 @@ Module HelperWpf
                         screenPoint = e.PointToScreen(New Point(0, 0))
                         pres = PresentationSource.FromVisual(e)
                         pt = pres.CompositionTarget.TransformFromDevice.Transform(screenPoint)
+                        elementWidth = e.ActualWidth
+                        elementHeight = e.ActualHeight
                     End Sub)
 
 
-                .Left = Math.Max(0, pt.X + ((element.ActualWidth - winwidth) / 2))
-                .Top = Math.Max(0, pt.Y + ((element.ActualHeight - winheight) / 2))
+                .Left = Math.Max(0, pt.X + ((elementWidth - winwidth) / 2))
+                .Top = Math.Max(0, pt.Y + ((elementHeight - winheight) / 2))
 
             Catch ex As Exception
                 'Most likely dispatcher shutdown

@@ -365,7 +365,8 @@ Public Class MainWindow
 	End Function
 
 	Private Async Sub DoDisconnectAsync()
-		For Each ThisClientConnection In Me.ClientConnections
+		' Iterates over a copy, as a settings reload can replace the list while a close is awaited.
+		For Each ThisClientConnection In Me.ClientConnections.ToList
 			Await ThisClientConnection.DoCloseConnectionWorkAsync
 		Next
 	End Sub

@@ -23,6 +23,7 @@ Public Class ObjectComparator
     End Function
 
     Public Function ConvertBack(value As Object, targetTypes() As Type, parameter As Object, culture As Globalization.CultureInfo) As Object() Implements Windows.Data.IMultiValueConverter.ConvertBack
-        Return DependencyProperty.UnsetValue
+        ' No value goes back to any of the sources.
+        Return targetTypes.Select(Function(t) DependencyProperty.UnsetValue).ToArray()
     End Function
 End Class

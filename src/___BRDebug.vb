@@ -224,6 +224,7 @@ Friend Class ___BRDebug
                 debugBuilder.AppendLine(String.Format("Source: {0}", ex.Source))
                 debugBuilder.AppendLine("StackTrace:")
                 debugBuilder.AppendLine(ex.StackTrace)
+                debugBuilder.Append(exMsg)
             End If
 
             ' A non-Exception object still gets the header line. Before InitDebug sets the startup
@@ -795,19 +796,25 @@ Friend Class ___BRDebug
 
 
     Public Shared Function ReportErrorTopMost(prompt As String, ex As Exception, Optional silentMode As Boolean = False, Optional ByVal reportToMetrics As Boolean = True) As String
-        ' Off the UI thread the owner window is created inside the dispatcher call, because a WPF
-        ' Window can only be created and used on the dispatcher thread. The caller blocks until
-        ' the box is dismissed.
+        ' Off the UI thread the call is repeated inside the dispatcher call, because a WPF Window
+        ' can only be created and used on the dispatcher thread. The caller blocks until the box
+        ' is dismissed. The owner gets a handle, so the box is really owned by a topmost window,
+        ' and is closed afterwards, so it does not stay among the application's windows.
         If Application.Current Is Nothing OrElse Application.Current.Dispatcher.CheckAccess Then
             Dim owner As System.Windows.Window = Nothing
             Try
                 owner = New Window() With {.Topmost = True}
+                Call New Interop.WindowInteropHelper(owner).EnsureHandle()
             Catch ex2 As Exception
             End Try
-            Return ReportError(owner, prompt, ex, silentMode, reportToMetrics)
+            Try
+                Return ReportError(owner, prompt, ex, silentMode, reportToMetrics)
+            Finally
+                owner?.Close()
+            End Try
         Else
             ' report on UI thread and return when done
-            Return Application.Current.Dispatcher.Invoke(Of String)(Function() ReportError(New Window() With {.Topmost = True}, prompt, ex, silentMode, reportToMetrics))
+            Return Application.Current.Dispatcher.Invoke(Of String)(Function() ReportErrorTopMost(prompt, ex, silentMode, reportToMetrics))
         End If
     End Function
 
@@ -836,7 +843,15 @@ Friend Class ___BRDebug
     End Function
 
     Public Shared Function ReportErrorTopMost(prompt As String, description As String, silentMode As Boolean) As String
-        Return ReportErrorInternal(New Windows.Window() With {.Topmost = True}, prompt, description, silentMode)
+        ' The owner gets a handle, so the box is really owned by a topmost window, and is closed
+        ' afterwards, so it does not stay among the application's windows.
+        Dim owner As New Windows.Window() With {.Topmost = True}
+        Try
+            Call New Interop.WindowInteropHelper(owner).EnsureHandle()
+            Return ReportErrorInternal(owner, prompt, description, silentMode)
+        Finally
+            owner.Close()
+        End Try
     End Function
 
     Public Shared Function ReportError(prompt As String, description As String, silentMode As Boolean) As String

@@ -29,6 +29,15 @@ Namespace Global.GaldeLio
         ''' </remarks>
         Public Async Function GetImageBytesFromStreamAsync(stream As Stream, Optional targetFormat As ImageFormat = Nothing) As Task(Of Byte())
 
+            ' A stream that cannot seek, such as a network stream, is copied first, so its length
+            ' is known and its original bytes can still be returned after decoding.
+            If stream IsNot Nothing AndAlso Not stream.CanSeek Then
+                Dim seekable As New MemoryStream()
+                Await stream.CopyToAsync(seekable).ConfigureAwait(False)
+                seekable.Position = 0
+                stream = seekable
+            End If
+
             ' OnLoad decodes the whole image while Create runs, so the frames stay usable after
             ' the caller closes the stream. Embedded colour profiles are ignored rather than
             ' applied.
@@ -50,7 +59,7 @@ Namespace Global.GaldeLio
                 ' The capacity is clamped because a MemoryStream holds at most Integer.MaxValue
                 ' bytes. It only presizes the buffer.
                 Using originalUnconverted As New MemoryStream(CInt(Math.Min(stream.Length, Integer.MaxValue)))
-                    ' Only this path awaits. Decoding and re-encoding run synchronously on the
+                    ' Only the copies await. Decoding and re-encoding run synchronously on the
                     ' calling thread.
                     Await stream.CopyToAsync(originalUnconverted).ConfigureAwait(False)
                     Return originalUnconverted.ToArray()
@@ -66,7 +75,8 @@ Namespace Global.GaldeLio
             ' Copy the frames from all frames in the original into the encoder
             For Each eachFrame In decoder.Frames
                 ' Every decoded frame is passed on, so GIF and TIFF output keeps all frames of a
-                ' multi-frame source.
+                ' multi-frame source. PNG, JPEG and BMP hold one frame, so they take the first.
+                If targetEncoder.Frames.Count > 0 AndAlso Not (TypeOf targetEncoder Is GifBitmapEncoder OrElse TypeOf targetEncoder Is TiffBitmapEncoder) Then Exit For
                 targetEncoder.Frames.Add(eachFrame)
             Next
 

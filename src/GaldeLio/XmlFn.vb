@@ -100,14 +100,15 @@ Namespace Global.GaldeLio
 
                 If GetType(T) Is GetType(Thickness) Then
                     ' ThicknessConverter accepts one, two or four numbers: "5" for all sides, or
-                    ' "1,2,3,4" for left, top, right and bottom.
-                    Return DirectCast(TypeDescriptor.GetConverter(GetType(T)).ConvertFromString(el.Value), T)
+                    ' "1,2,3,4" for left, top, right and bottom. The text is read invariantly, as
+                    ' ToXElement writes it.
+                    Return DirectCast(TypeDescriptor.GetConverter(GetType(T)).ConvertFromInvariantString(el.Value), T)
                 End If
 
                 If GetType(T) Is GetType(GridLength) Then
                     ' GridLengthConverter accepts "Auto", star values such as "2*", or a plain
-                    ' pixel count such as "120".
-                    Return DirectCast(TypeDescriptor.GetConverter(GetType(T)).ConvertFromString(el.Value), T)
+                    ' pixel count such as "120", read invariantly, as ToXElement writes it.
+                    Return DirectCast(TypeDescriptor.GetConverter(GetType(T)).ConvertFromInvariantString(el.Value), T)
                 End If
 
                 If GetType(T) Is GetType(Integer) Then
