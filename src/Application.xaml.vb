@@ -76,8 +76,7 @@ Public Class Application
         Application.Current.Resources("TabStripTextBrush") = tabHeadingBrush
 
         ' Tab Keyboard focus colour
-        Dim brushAlternativeBackground = New SolidColorBrush(Office2019Palette.Palette.AccentBackgroundColor)
-        Application.Current.Resources("TabStripKeyboardFocusBrush") = brushAlternativeBackground
+        Application.Current.Resources("TabStripKeyboardFocusBrush") = New SolidColorBrush(Office2019Palette.Palette.AccentBackgroundColor)
 
 
         ' Static defaults, so only items created after this call pick up the new colours.
@@ -216,8 +215,7 @@ Public Class Application
         InitDebug(Environment.GetCommandLineArgs.ToList)
         EnterMethod()
 
-        Dim procName = "Setting library debug modes"
-        Append(procName)
+        Append("Setting library debug modes")
         Common6.CommonShared.SetDebugMode(___BRDebug.SharedConfig)
         Common6.UI.CommonUIShared.SetDebugMode(___BRDebug.SharedConfig)
         Directory6.DirectoryShared.SetDebugMode(___BRDebug.SharedConfig)

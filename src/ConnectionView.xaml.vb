@@ -84,9 +84,7 @@ Public Class ConnectionView
 
         ' Each connection gets fresh smart info tile preferences. Favourites use the connection's
         ' own preferences.
-        Dim tilePreferences As New SmartInfoTilePreferences
-
-        SmartInfoControl.TilePreferences = tilePreferences
+        SmartInfoControl.TilePreferences = New SmartInfoTilePreferences
         SmartInfoControl.CurrentUser = currentUser
         FavouritesControl.TilePreferences = RemoteConnection?.FavouritesTilePreferences
 

@@ -263,9 +263,8 @@ Public Class MainWindow
 			'	Large connection strings are specified as:
 			'	PlayoutRemote6.exe /Connect=COMMS,0,1,2,p1=0,1,2,3,p2=0,1,2,3,p3=COMMS@DBSERVER,60072,DB1:Full@localhost
 
-			Dim NewConnection_Playout6 As New Playout6Connection(newConnection)
 			' The command-line path always builds a Playout6Connection, whatever /Mode held.
-			newConnections.Add(NewConnection_Playout6)
+			newConnections.Add(New Playout6Connection(newConnection))
 
 			' From here on the settings report single-connection mode for a command-line
 			' connection.
@@ -286,9 +285,7 @@ Public Class MainWindow
 								MessageBox.Show(My.Resources.RemoteResources.ConnectionsToMyriadNetworkSEeNotSupportedErrorText, ___BRGeneral.GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
 								Return
 							Case Else
-								Dim NewConnection_Playout6 As New Playout6Connection(.Connections.Item(0))
-
-								newConnections.Add(NewConnection_Playout6)
+								newConnections.Add(New Playout6Connection(.Connections.Item(0)))
 						End Select
 					Else
 						Dim selectionIndex = SelectConnectionWindow.Show(Me, .Connections, Nothing)
@@ -303,9 +300,7 @@ Public Class MainWindow
 									MessageBox.Show(My.Resources.RemoteResources.ConnectionsToMyriadNetworkSEeNotSupportedErrorText, ___BRGeneral.GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
 									Return
 								Case Else
-									Dim NewConnection_Playout6 As New Playout6Connection(.Connections.Item(selectionIndex))
-
-									newConnections.Add(NewConnection_Playout6)
+									newConnections.Add(New Playout6Connection(.Connections.Item(selectionIndex)))
 							End Select
 						End If
 					End If
@@ -320,9 +315,7 @@ Public Class MainWindow
 								Case Settings.MyriadPlayoutModeEnum.NetworkSE
 									MessageBox.Show(My.Resources.RemoteResources.ConnectionsToMyriadNetworkSEeNotSupportedErrorText, ___BRGeneral.GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
 								Case Else
-									Dim NewConnection_Playout6 As New Playout6Connection(thisConnection)
-
-									newConnections.Add(NewConnection_Playout6)
+									newConnections.Add(New Playout6Connection(thisConnection))
 							End Select
 						Catch
 						End Try

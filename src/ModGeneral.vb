@@ -514,9 +514,7 @@ Module ModGeneral
                 Dim hashBytes() As Byte = hasher.ComputeHash(Encoding.Default.GetBytes(text))
                 ' The 16 hash bytes fill the Guid directly. Guid stores its first three fields
                 ' little-endian, so its string is not the hex checksum in order.
-                Dim resultGuid As Guid = New Guid(hashBytes)
-
-                Return resultGuid
+                Return New Guid(hashBytes)
             End Using
         Catch ex As Exception
             Return Guid.Empty

@@ -158,12 +158,11 @@ Public Class RemoteFavouritesModel
 
     Private Async Sub _Connection_CurrentUserChangedEvent(sender As PlayoutManagerClient, user As MyriadUser) Handles _Connection.CurrentUserChangedEvent
         ' slight delay to allow some processing in upstream
-        Dim c = sender
         Await Task.Delay(250)
         ' Caught here because an Async Sub has no task for a caller to observe.
         Try
             ' favourites
-            Me.PersonalSets = Await c.FavouritesGetSetsListAsync(DbCoreShared.FavouritesTypeEnum.Personal)
+            Me.PersonalSets = Await sender.FavouritesGetSetsListAsync(DbCoreShared.FavouritesTypeEnum.Personal)
             ' might need to also load the first favourites set
             If Me.PersonalSets Is Nothing OrElse Not Me.PersonalSets.HasItems Then
                 ' A user with no personal sets is shown none of the previous user's.
@@ -173,6 +172,5 @@ Public Class RemoteFavouritesModel
             End If
         Catch ex As Exception
         End Try
-        c = Nothing
     End Sub
 End Class

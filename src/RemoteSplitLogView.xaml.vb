@@ -269,10 +269,8 @@ Public Class RemoteSplitLogView
                 Call SetLogViewItemsInvoked()
 
             Else
-                Dim taskAction = Me.Dispatcher.InvokeAsync(AddressOf SetLogViewItemsInvoked)
-
                 'await that action
-                Await taskAction
+                Await Me.Dispatcher.InvokeAsync(AddressOf SetLogViewItemsInvoked)
 
             End If
 

@@ -625,7 +625,6 @@ Public Class TCPConnection
         End If
 
         If _TcpClient IsNot Nothing Then
-            Dim client = _TcpClient
             ' Same target and really connected means there is nothing to do. Same target but not
             ' connected, or another target, means tearing down first, so the new attempt starts
             ' from Disconnected.

@@ -16,9 +16,7 @@ Friend Class TimeSpanAdditionValueConverter : Implements Windows.Data.IMultiValu
 
         For i As Integer = 1 To values.Count - 1 Step 1
             If TypeOf values(i) Is TimeSpan Then
-                Dim tmp As Int64 = 0
-                tmp = CType(values(i), TimeSpan).Ticks
-                val += tmp
+                val += CType(values(i), TimeSpan).Ticks
             End If
         Next
         Return TimeSpan.FromTicks(val)

@@ -29,8 +29,7 @@
             End If
 
             Dim ld As Date = utcDate.ToLocalTime
-            Dim ldateStr As String = ld.ToString(If(showShort, "f", "F"))
-            Return ldateStr
+            Return ld.ToString(If(showShort, "f", "F"))
 
         Catch ex As Exception
             ' A non-Date value or any other failure shows empty text.

@@ -244,8 +244,7 @@ Friend Class ___BRDebug
 
     ''' <param name="commandLineArgs">List of command line arguments. Recognised arguments: DEBUG, DEBUGMAX, DEBUGOFF (each optionally with "/" prefix), /DebugPath=c:\..., /BRPROCESSNAME=[Application Name], /LogToConsole. </param>
     Public Shared Sub InitDebug(commandLineArgs As List(Of String))
-        Dim blank As String = ""
-        InitDebug(blank, commandLineArgs, Nothing, Nothing, False)
+        InitDebug("", commandLineArgs, Nothing, Nothing, False)
     End Sub
 
     Public Shared Sub InitDebug(ByRef customFilePart As String, ByRef commandLineArgs As List(Of String))
@@ -342,8 +341,7 @@ Friend Class ___BRDebug
                         ' string must read True, False or a number. Other values throw into the
                         ' Catch below, after the path is already set, and async mode stays as
                         ' configured.
-                        Dim asynchronousWriteMode As Boolean = CType(minfo, Boolean)
-                        config.AsynchronousWriteMode = asynchronousWriteMode
+                        config.AsynchronousWriteMode = CType(minfo, Boolean)
                     End If
                 End Using
             Catch ex As Exception
@@ -531,8 +529,7 @@ Friend Class ___BRDebug
     Public Shared Sub AppendFormat(mode As DebugMode, ByRef message As String, ParamArray args As Object())
         ' Formatting happens before Append checks the mode, so its cost is paid even when nothing
         ' is written. A message with stray braces throws FormatException to the caller.
-        Dim str As String = String.Format(message, args)
-        Append(str, mode)
+        Append(String.Format(message, args), mode)
     End Sub
 
     Public Shared Sub Append2(mode As DebugMode, ByRef message As String)
