@@ -173,8 +173,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.UI
             _ShowingModel = False
 
             _SlotsPanel.Children.Clear()
-            For Each slot In If(current?.FavouritesList, New List(Of FavouriteItemViewModel))
-                Dim favourite = slot
+            For Each favourite In If(current?.FavouritesList, New List(Of FavouriteItemViewModel))
                 Dim slotButton As New Button With {
                     .Content = $"{favourite.FavouriteIndex}: {If(favourite.MediaId <> 0, favourite.MediaId, favourite.ItemReference)}",
                     .IsEnabled = favourite.MediaId <> 0 OrElse favourite.ItemReference <> 0,
