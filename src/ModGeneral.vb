@@ -1386,8 +1386,7 @@ Module ModGeneral
         End If
         Dim broadcastAddress As Byte() = New Byte(ipAdressBytes.Length - 1) {}
         For i As Integer = 0 To broadcastAddress.Length - 1
-            broadcastAddress(i) = CType((ipAdressBytes(i) And (subnetMaskBytes(i))),
-               Byte)
+            broadcastAddress(i) = ipAdressBytes(i) And subnetMaskBytes(i)
         Next
 
         Return New IPAddress(broadcastAddress)

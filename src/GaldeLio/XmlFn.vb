@@ -264,7 +264,7 @@ Namespace Global.GaldeLio
                 If el Is Nothing Then Return defaultValue
                 ' The string passes through unchanged, and an empty element yields "" rather than
                 ' defaultValue.
-                Return CTypeDynamic(Of String)(el.Value)
+                Return el.Value
             Catch ex As Exception
                 Return defaultValue
             End Try
@@ -288,7 +288,7 @@ Namespace Global.GaldeLio
             Try
                 Dim el As XElement = settingsXml.XPathSelectElement(settingPath)
                 If el Is Nothing Then Return defaultValue
-                Return CTypeDynamic(Of String)(el.Value)
+                Return el.Value
             Catch ex As Exception
                 Return defaultValue
             End Try
