@@ -312,8 +312,8 @@ Friend Class ___BRDebug
 
 
         If forceOffMode Then
-            DebugMode = 0
-        ElseIf config.ForceDebugMode.HasValue AndAlso config.ForceDebugMode.Value <> 0 Then
+            DebugMode = DebugMode.Off
+        ElseIf config.ForceDebugMode.HasValue AndAlso config.ForceDebugMode.Value <> DebugMode.Off Then
             DebugMode = config.ForceDebugMode.Value
         End If
 
@@ -362,7 +362,7 @@ Friend Class ___BRDebug
 
         ' Log file name parts and folders are only built when logging is on. When it is off,
         ' _FilePath holds just the base folder.
-        If DebugMode > 0 Then
+        If DebugMode > DebugMode.Off Then
             _AppName = ""
             If String.IsNullOrWhiteSpace(preferredProcessName) Then
                 Try
@@ -395,7 +395,7 @@ Friend Class ___BRDebug
                 Catch ex As Exception
                     ' If the log folder cannot be created, logging is switched off rather than
                     ' failing on every write.
-                    DebugMode = 0
+                    DebugMode = DebugMode.Off
                 End Try
             End If
             Dim appName As String = String.Empty
