@@ -33,8 +33,8 @@ Friend Class AboutWindow
 
 
     Public Function GetInformationalVersion(myAssembly As Assembly) As String
-        Dim str As FileVersionInfo = FileVersionInfo.GetVersionInfo(myAssembly.Location)
-        Return str.ProductVersion
+        Dim versionInfo As FileVersionInfo = FileVersionInfo.GetVersionInfo(myAssembly.Location)
+        Return versionInfo.ProductVersion
     End Function
 
     Private Sub AboutWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
@@ -90,7 +90,7 @@ Friend Class AboutWindow
         _AdditionalLicenseTextFilename = IO.Path.Combine(My.Application.Info.DirectoryPath, "License.txt")
         ' The licence link shows only when License.txt sits beside the executable, and the click
         ' handler reuses this path.
-        _AdditionaLicenseTextBlock.Visibility = If(IO.File.Exists(_AdditionalLicenseTextFilename), Visibility.Visible, Visibility.Collapsed)
+        AdditionaLicenseTextBlock.Visibility = If(IO.File.Exists(_AdditionalLicenseTextFilename), Visibility.Visible, Visibility.Collapsed)
 
     End Sub
 

@@ -77,9 +77,9 @@ Public Module EnumFunctions
         Dim fieldInfo As Reflection.FieldInfo = enumConstant.GetType().GetField(enumConstant.ToString())
         If fieldInfo Is Nothing Then Return Nothing
 
-        Dim orderAttributes As EnumValueTypeAttribute() = fieldInfo.GetCustomAttributes(GetType(EnumValueTypeAttribute), False)
-        If orderAttributes.Length > 0 Then
-            Return orderAttributes(0).ValueType
+        Dim valueTypeAttributes As EnumValueTypeAttribute() = fieldInfo.GetCustomAttributes(GetType(EnumValueTypeAttribute), False)
+        If valueTypeAttributes.Length > 0 Then
+            Return valueTypeAttributes(0).ValueType
         End If
         Return Nothing
     End Function

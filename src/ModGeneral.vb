@@ -827,12 +827,12 @@ Module ModGeneral
 
         '1997-12-29 is a Monday which belongs to the first week of 1998
 
-        Dim iWeekNo As DayOfWeek = CultureInfo.InvariantCulture.Calendar.GetDayOfWeek(time)
+        Dim dayOfTheWeek As DayOfWeek = CultureInfo.InvariantCulture.Calendar.GetDayOfWeek(time)
         ' GetWeekOfYear with FirstFourDayWeek can put some year-end days in a different week from
         ' ISO 8601, for example a late-December Monday to Wednesday as week 53. An ISO week
         ' belongs to the year of its Thursday, so these days are moved forward into the Thursday
         ' half of the same week.
-        If iWeekNo >= DayOfWeek.Monday AndAlso iWeekNo <= DayOfWeek.Wednesday Then
+        If dayOfTheWeek >= DayOfWeek.Monday AndAlso dayOfTheWeek <= DayOfWeek.Wednesday Then
             time = time.AddDays(3)
         End If
 
@@ -1384,12 +1384,12 @@ Module ModGeneral
         If ipAdressBytes.Length <> subnetMaskBytes.Length Then
             Throw New ArgumentException("Lengths of IP address And subnet mask do Not match.")
         End If
-        Dim broadcastAddress As Byte() = New Byte(ipAdressBytes.Length - 1) {}
-        For i As Integer = 0 To broadcastAddress.Length - 1
-            broadcastAddress(i) = ipAdressBytes(i) And subnetMaskBytes(i)
+        Dim networkAddress As Byte() = New Byte(ipAdressBytes.Length - 1) {}
+        For i As Integer = 0 To networkAddress.Length - 1
+            networkAddress(i) = ipAdressBytes(i) And subnetMaskBytes(i)
         Next
 
-        Return New IPAddress(broadcastAddress)
+        Return New IPAddress(networkAddress)
     End Function
 
     ''' <summary>

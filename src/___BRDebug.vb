@@ -46,7 +46,7 @@ Friend Class ___BRDebug
     ''' <summary>
     ''' Max number of (4 space) indents allowed before we reset (back to the far left)
     ''' </summary>
-    Private Const MAX_INDENT_SPACES As Integer = 25
+    Private Const MAX_INDENT_LEVELS As Integer = 25
     Private Const EXCEPTION_DIG_LEVEL As Integer = 3
 
     Private Shared _AddUnhandledExceptionHandlers As Boolean
@@ -664,9 +664,8 @@ Friend Class ___BRDebug
             Case DebugIndent.IncrementAfterWrite
                 Interlocked.Increment(_IndentLevel)
         End Select
-        ' MAX_INDENT_SPACES counts levels, not spaces. Level 25 is 100 spaces, and a 26th
-        ' increment resets to the left margin.
-        If _IndentLevel > MAX_INDENT_SPACES Then
+        ' Level 25 is 100 spaces, and a 26th increment resets to the left margin.
+        If _IndentLevel > MAX_INDENT_LEVELS Then
             Interlocked.Exchange(_IndentLevel, 0)
         End If
 
