@@ -48,7 +48,7 @@ Public Class MainWindow
 	End Sub
 
 	Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-		___BRDebug.EnterMethod2(DebugMode.Default, "", "MainWindow_Loaded", "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadPlayoutRemote6\MainWindow.xaml.vb", 44)
+		___BRDebug.EnterMethod2(DebugMode.Default)
 
 		HelperWpf.SetFrameworkElementCulture(Me)
 
@@ -57,7 +57,7 @@ Public Class MainWindow
 
 		DisplayVersionHistoryInformation(False)
 
-		___BRDebug.ExitMethod2(DebugMode.Default, "", "MainWindow_Loaded", "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadPlayoutRemote6\MainWindow.xaml.vb", 68)
+		___BRDebug.ExitMethod2(DebugMode.Default)
 	End Sub
 
 	Private Sub MainWindow_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
